@@ -5,9 +5,15 @@ using Windows.Graphics.Imaging;
 using Windows.Storage.Streams;
 using Windows.UI.Xaml.Media.Imaging;
 using System.IO;
+using Dorvelia.Storage;
+using Windows.Storage;
 
 namespace Dorvelia.Media
 {
+    public enum ImageFormat { Jpeg }
+
+    public enum ImageDirectories { PicturesLibrary }
+
     public static class WriteableBitmapExtensions
     {
         public static async Task<WriteableBitmap> FromStreamAsync(Stream stream)
@@ -33,7 +39,7 @@ namespace Dorvelia.Media
         /// <summary>
         /// Random-access streams already suit BitmapDecoder, so no copy is made.
         /// </summary>
-        public static async Task<WriteableBitmap> FromStreamAsync(IRandomAccessStream stream)
+        public static async Task<WriteableBitmap> FromStreamAsync(this IRandomAccessStream stream)
         {
             return await FromRandomAccessStreamAsync(stream);
         }
@@ -116,6 +122,78 @@ namespace Dorvelia.Media
             }
 
             return FromArray(destWidth, destHeight, destPixels);
+        }
+
+        public static WriteableBitmap EffectGrayscale(this WriteableBitmap bmp) =>
+            Map(bmp, (i, k, c, y) => y);
+
+        public static WriteableBitmap EffectNegative(this WriteableBitmap bmp) =>
+            Map(bmp, (i, k, c, y) => 255 - c);
+
+        // Blue, green and red get -20, +10 and +40: a brown tint with R >= G >= B.
+        public static WriteableBitmap EffectSepia(this WriteableBitmap bmp) =>
+            Map(bmp, (i, k, c, y) => y - 20 + 30 * k);
+
+        public static WriteableBitmap EffectSaturation(this WriteableBitmap bmp, double value) =>
+            Map(bmp, (i, k, c, y) => y + (c - y) * (1 + value));
+
+        public static WriteableBitmap EffectContrast(this WriteableBitmap bmp, double value) =>
+            Map(bmp, (i, k, c, y) => 128 + (c - 128) * (1 + value));
+
+        public static WriteableBitmap EffectPosterize(this WriteableBitmap bmp, byte value) =>
+            Map(bmp, (i, k, c, y) => Math.Round(c / value) * value);
+
+        // Darkens each pixel by 1 - value * (d / dmax)^2, d being its distance from the centre and dmax the
+        // half-diagonal. Only the pixel loop leaves the calling thread.
+        public static async Task<WriteableBitmap> EffectVignettingAsync(this WriteableBitmap bmp, double value)
+        {
+            int width = bmp.PixelWidth;
+            int height = bmp.PixelHeight;
+            byte[] pixels = bmp.PixelBuffer.ToArray();
+            double dmaxSquared = (width * width + height * height) / 4.0;
+            await Task.Run(() => Apply(pixels, (i, k, c, y) =>
+            {
+                double dx = i / 4 % width + 0.5 - width / 2.0;
+                double dy = i / 4 / width + 0.5 - height / 2.0;
+                return c * Math.Max(0, 1 - value * (dx * dx + dy * dy) / dmaxSquared);
+            }));
+            return FromArray(width, height, pixels);
+        }
+
+        public static Task<WriteableBitmap> EffectToycameraAsync(this WriteableBitmap bmp) =>
+            bmp.EffectSaturation(0.6).EffectContrast(0.3).EffectVignettingAsync(0.8);
+
+        // The look of an 1860s photograph.
+        public static Task<WriteableBitmap> EffectBakumatsuAsync(this WriteableBitmap bmp) =>
+            bmp.EffectSepia().EffectContrast(0.4).EffectVignettingAsync(0.7);
+
+        public static async Task<StorageFile> SaveAsync(this WriteableBitmap bmp, ImageFormat format, ImageDirectories directory,
+            string fileName, int width, int height)
+        {
+            byte[] pixels = bmp.Resize(width, height).PixelBuffer.ToArray();
+            using var stream = new InMemoryRandomAccessStream();
+            var encoder = await BitmapEncoder.CreateAsync(BitmapEncoder.JpegEncoderId, stream);
+            encoder.SetPixelData(BitmapPixelFormat.Bgra8, BitmapAlphaMode.Ignore, (uint)width, (uint)height, 96, 96, pixels);
+            await encoder.FlushAsync();
+            stream.Seek(0);
+            return await StorageExtensions.SaveToPicturesLibraryAsync(fileName + ".jpg", stream);
+        }
+
+        // A new bitmap whose B, G and R bytes (k = 0, 1, 2) become f(pixel index, k, byte, luminance); alpha is kept.
+        static WriteableBitmap Map(WriteableBitmap bmp, Func<int, int, double, double, double> f) =>
+            FromArray(bmp.PixelWidth, bmp.PixelHeight, Apply(bmp.PixelBuffer.ToArray(), f));
+
+        static byte[] Apply(byte[] pixels, Func<int, int, double, double, double> f)
+        {
+            for (int i = 0; i < pixels.Length; i += 4)
+            {
+                double y = 0.114 * pixels[i] + 0.587 * pixels[i + 1] + 0.299 * pixels[i + 2];
+                for (int k = 0; k < 3; k++)
+                {
+                    pixels[i + k] = (byte)Math.Round(Math.Clamp(f(i, k, pixels[i + k], y), 0, 255));
+                }
+            }
+            return pixels;
         }
     }
 }
