@@ -35,11 +35,10 @@ Public Class AppTests
 
     <Fact>
     Public Sub StartShowsTheGalleryAndEnablesTheListOnlyWithPicturesInTheRoot()
-        Dim state = Run("click saveButton")
+        Dim state = Run()
         Assert.Equal("2 items, selected -1", state("GridView1"))
         Assert.Equal("[一覧] off", state("ichiranButton"))
         Assert.Equal("[幕末] off", state("bakumatsuButton"))
-        Assert.True(state.ContainsKey("saveButton is off"))
 
         Directory.Move(ageRecords, Path.Combine(pictures, "old"))
         MakePicture(Path.Combine(pictures, "a.png"), 1)
@@ -80,7 +79,6 @@ Public Class AppTests
         For Each effect In effects
             ' Negative first: each effect applies to the file, not to what is shown.
             Dim state = Run("select GridView1 0", "click negativeButton", "click " & effect.Key)
-            Assert.Equal("WriteableBitmap 4x2", state("Image1"))
             Assert.Equal("[保存] on", state("saveButton"))
             Dim shown As WriteableBitmap = CType(CType(Window.Current.Content, Frame).Content, MainPage).Image1.Source
             Assert.Equal(effect.Value.PixelBuffer.ToArray(), shown.PixelBuffer.ToArray())

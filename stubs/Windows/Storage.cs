@@ -3,9 +3,9 @@ using Windows.Storage.Streams;
 
 namespace Windows.Storage
 {
-    public enum CreationCollisionOption { ReplaceExisting = 1, OpenIfExists = 3 }
+    public enum CreationCollisionOption { ReplaceExisting, OpenIfExists }
 
-    public enum FileAccessMode { ReadWrite = 1 }
+    public enum FileAccessMode { ReadWrite }
 
     public static class KnownFolders
     {
@@ -25,11 +25,9 @@ namespace Windows.Storage
         Task<IRandomAccessStream> OpenAsync(FileAccessMode accessMode);
     }
 
-    public sealed class StorageFolder : IStorageFolder
+    public sealed class StorageFolder(string path) : IStorageFolder
     {
-        internal StorageFolder(string path) => Path = path;
-
-        public string Path { get; }
+        public string Path { get; } = path;
 
         public Task<StorageFile> CreateFileAsync(string desiredName, CreationCollisionOption options)
         {
@@ -48,11 +46,9 @@ namespace Windows.Storage
         public Task<StorageFile> GetFileAsync(string name) => Task.FromResult(new StorageFile(System.IO.Path.Combine(Path, name)));
     }
 
-    public sealed class StorageFile : IStorageFile
+    public sealed class StorageFile(string path) : IStorageFile
     {
-        internal StorageFile(string path) => Path = path;
-
-        public string Path { get; }
+        public string Path { get; } = path;
 
         public Task<IRandomAccessStreamWithContentType> OpenReadAsync() =>
             Task.FromResult<IRandomAccessStreamWithContentType>(new RandomAccessStreamOverStream(File.OpenRead(Path)));

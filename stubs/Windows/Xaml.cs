@@ -1,5 +1,5 @@
 // Stands in for the Windows Runtime: an undrawn Windows.UI.Xaml, hosted in the console. Application.Start launches the
-// app, then runs typed commands (click NAME, type NAME TEXT, select NAME INDEX), printing the named elements after each.
+// app, then runs the commands typed as the README says, printing the named elements after each.
 using System.Collections.Concurrent;
 using System.Reflection;
 using System.Xml.Linq;
@@ -41,7 +41,6 @@ namespace Windows.UI.Xaml
 
         public static void Start(Action<object> callback)
         {
-            var previous = SynchronizationContext.Current;
             var dispatcher = new Dispatcher();
             SynchronizationContext.SetSynchronizationContext(dispatcher);
             named.Clear();
@@ -56,7 +55,6 @@ namespace Windows.UI.Xaml
                 dispatcher.Run(() => Execute(line.Split(' ', 3)));
                 Show();
             }
-            SynchronizationContext.SetSynchronizationContext(previous);
         }
 
         static void Execute(string[] words)
@@ -64,9 +62,8 @@ namespace Windows.UI.Xaml
             object element = words.Length > 1 ? named.Find(n => n.Name == words[1]).Element : null;
             switch (words[0])
             {
-                case "click" when element is Button button:
-                    if (button.IsEnabled) button.OnClick();
-                    else Console.WriteLine($"{words[1]} is off");
+                case "click" when element is Button { IsEnabled: true } button:
+                    button.OnClick();
                     break;
                 case "type" when element is TextBox textBox:
                     textBox.Text = words.ElementAtOrDefault(2) ?? "";
@@ -101,7 +98,7 @@ namespace Windows.UI.Xaml
                     var property = element.GetType().GetProperty(attribute.Name.LocalName);
                     property?.SetValue(element, Convert.ChangeType(attribute.Value, property.PropertyType));
                 }
-                component.GetType().GetProperty(name, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).SetValue(component, element);
+                component.GetType().GetProperty(name, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(component, element);
                 named.Add((name, element));
             }
         }
@@ -155,12 +152,11 @@ namespace Windows.UI.Xaml.Controls
     {
         public object Content { get; private set; }
 
-        public bool Navigate(Type sourcePageType)
+        public void Navigate(Type sourcePageType)
         {
             var page = (Page)Activator.CreateInstance(sourcePageType);
             Content = page;
             page.OnNavigatedTo(new NavigationEventArgs());
-            return true;
         }
     }
 
