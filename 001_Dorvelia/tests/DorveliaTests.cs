@@ -29,7 +29,7 @@ public class DorveliaTests
     public async Task EachFromCallDecodesThePicture()
     {
         using var picture = new SKBitmap(3, 2);
-        picture.SetPixel(2, 1, new SKColor(30, 20, 10));
+        picture.SetPixel(2, 1, new SKColor(60, 40, 20, 128));
         var png = picture.Encode(SKEncodedImageFormat.Png, 100).ToArray();
         var stream = await StreamOf(png);
         stream.Seek(0);
@@ -40,7 +40,7 @@ public class DorveliaTests
             await WriteableBitmapExtensions.FromStreamAsync(new MemoryStream(png) { Position = 5 }) })
         {
             Assert.Equal((3, 2), (bitmap.PixelWidth, bitmap.PixelHeight));
-            Assert.Equal(new byte[] { 10, 20, 30, 255 }, bitmap.PixelBuffer.ToArray()[20..]);
+            Assert.Equal(new byte[] { 10, 20, 30, 128 }, bitmap.PixelBuffer.ToArray()[20..]);
         }
     }
 

@@ -7,13 +7,13 @@ using Windows.Storage.Streams;
 
 namespace Windows.Graphics.Imaging
 {
-    public enum BitmapPixelFormat { Bgra8 = 87 }
+    public enum BitmapPixelFormat { Rgba8, Bgra8 }
 
-    public enum BitmapAlphaMode { Straight = 1, Ignore }
+    public enum BitmapAlphaMode { Premultiplied, Straight, Ignore }
 
-    public enum ExifOrientationMode { RespectExifOrientation = 1 }
+    public enum ExifOrientationMode { RespectExifOrientation }
 
-    public enum ColorManagementMode { ColorManageToSRgb = 1 }
+    public enum ColorManagementMode { ColorManageToSRgb }
 
     public sealed class BitmapTransform { }
 
@@ -22,21 +22,17 @@ namespace Windows.Graphics.Imaging
         public byte[] DetachPixelData() => pixels;
     }
 
-    public sealed class BitmapDecoder
+    // Decodes in sRGB, leaving the stream open. EXIF orientation is not applied. A PNG's own format is RGBA, others' BGRA.
+    public sealed class BitmapDecoder(SKBitmap bitmap, BitmapPixelFormat pixelFormat)
     {
-        readonly SKBitmap bitmap;
-
-        BitmapDecoder(SKBitmap bitmap) => this.bitmap = bitmap;
-
-        // Decodes to straight BGRA8 in sRGB, leaving the stream open. EXIF orientation is not applied.
         public static Task<BitmapDecoder> CreateAsync(IRandomAccessStream stream)
         {
             using var codec = SKCodec.Create(new SKManagedStream(stream.AsStreamForRead(), false));
-            var info = new SKImageInfo(codec.Info.Width, codec.Info.Height, SKColorType.Bgra8888, SKAlphaType.Unpremul, SKColorSpace.CreateSrgb());
-            return Task.FromResult(new BitmapDecoder(SKBitmap.Decode(codec, info)));
+            return Task.FromResult(new BitmapDecoder(SKBitmap.Decode(codec, codec.Info.WithColorSpace(SKColorSpace.CreateSrgb())),
+                codec.EncodedFormat == SKEncodedImageFormat.Png ? BitmapPixelFormat.Rgba8 : BitmapPixelFormat.Bgra8));
         }
 
-        public BitmapPixelFormat BitmapPixelFormat => BitmapPixelFormat.Bgra8;
+        public BitmapPixelFormat BitmapPixelFormat => pixelFormat;
 
         public BitmapAlphaMode BitmapAlphaMode => BitmapAlphaMode.Straight;
 
@@ -45,17 +41,19 @@ namespace Windows.Graphics.Imaging
         public uint OrientedPixelHeight => (uint)bitmap.Height;
 
         public Task<PixelDataProvider> GetPixelDataAsync(BitmapPixelFormat pixelFormat, BitmapAlphaMode alphaMode, BitmapTransform transform,
-            ExifOrientationMode exifOrientationMode, ColorManagementMode colorManagementMode) =>
-            Task.FromResult(new PixelDataProvider(bitmap.Bytes));
+            ExifOrientationMode exifOrientationMode, ColorManagementMode colorManagementMode)
+        {
+            using var pixels = new SKBitmap(bitmap.Info.WithColorType(pixelFormat == BitmapPixelFormat.Bgra8 ? SKColorType.Bgra8888 : SKColorType.Rgba8888)
+                .WithAlphaType(alphaMode == BitmapAlphaMode.Premultiplied ? SKAlphaType.Premul : SKAlphaType.Unpremul));
+            bitmap.PeekPixels().ReadPixels(pixels.PeekPixels());
+            return Task.FromResult(new PixelDataProvider(pixels.Bytes));
+        }
     }
 
     // Encodes JPEG only.
-    public sealed class BitmapEncoder
+    public sealed class BitmapEncoder(IRandomAccessStream stream)
     {
-        readonly IRandomAccessStream stream;
         SKBitmap bitmap;
-
-        BitmapEncoder(IRandomAccessStream stream) => this.stream = stream;
 
         public static Guid JpegEncoderId { get; } = Guid.NewGuid();
 

@@ -49,8 +49,8 @@ namespace Dorvelia.Media
             var decoder = await BitmapDecoder.CreateAsync(stream);
             var transform = new BitmapTransform { };
             var bitmap = await decoder.GetPixelDataAsync(
-                decoder.BitmapPixelFormat,
-                decoder.BitmapAlphaMode,
+                BitmapPixelFormat.Bgra8,
+                BitmapAlphaMode.Premultiplied,
                 transform,
                 ExifOrientationMode.RespectExifOrientation,
                 ColorManagementMode.ColorManageToSRgb);
