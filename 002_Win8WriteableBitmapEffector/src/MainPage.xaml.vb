@@ -15,22 +15,23 @@ Public NotInheritable Class MainPage
     Dim mySource As WriteableBitmap
 
     Private Sub GridView1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles GridView1.SelectionChanged
-        Me.bakumatsuButton.IsEnabled = True
-        Me.grayButton.IsEnabled = True
-        Me.negativeButton.IsEnabled = True
-        Me.sepiaButton.IsEnabled = True
-        Me.SaturationButton.IsEnabled = True
-        Me.VignettingButton.IsEnabled = True
-        Me.ToycameraButton.IsEnabled = True
-        Me.PosterizeButton.IsEnabled = True
-        Me.contrastButton.IsEnabled = True
+        Dim picked As Boolean = Me.GridView1.SelectedIndex >= 0
+        Me.bakumatsuButton.IsEnabled = picked
+        Me.grayButton.IsEnabled = picked
+        Me.negativeButton.IsEnabled = picked
+        Me.sepiaButton.IsEnabled = picked
+        Me.SaturationButton.IsEnabled = picked
+        Me.VignettingButton.IsEnabled = picked
+        Me.ToycameraButton.IsEnabled = picked
+        Me.PosterizeButton.IsEnabled = picked
+        Me.contrastButton.IsEnabled = picked
         ' Save stays off until an effect runs, because only then does Image1 hold the
         ' WriteableBitmap that saveButton_Click casts its source to.
         Me.saveButton.IsEnabled = False
 
         ' GridView1 items, myImageList and fileNameList are filled together in OnNavigatedTo, so
         ' one index points to the same picture in all three.
-        Dim myImage As BitmapImage = myImageList.Item(Me.GridView1.SelectedIndex)
+        Dim myImage As BitmapImage = If(picked, myImageList.Item(Me.GridView1.SelectedIndex), Nothing)
         Me.Image1.Source = myImage
         Me.messageTextBlock.Text = String.Empty
     End Sub
@@ -38,10 +39,10 @@ Public NotInheritable Class MainPage
     Private Sub okButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles okButton.Click
         Dim i As Integer = 0
         For Each s As String In fileNameList.ToList
-            ' Only the first 10 characters of the file name are compared, and they must equal the
-            ' whole search text. For example, "abcdefghij.jpg" matches the search "abcdefghij",
-            ' but the search "abc" matches nothing.
-            Dim selectName As String = s.Substring(0, 10)
+            ' Only the first 10 characters of the file name (all of a shorter one) are compared, and
+            ' they must equal the whole search text. For example, "abcdefghij.jpg" matches the
+            ' search "abcdefghij", but the search "abc" matches nothing.
+            Dim selectName As String = Left(s, 10)
             If selectName = searchTextBox.Text Then
                 ' Setting SelectedIndex raises SelectionChanged, which shows the picture and
                 ' enables the effect buttons. Only the first match is selected.

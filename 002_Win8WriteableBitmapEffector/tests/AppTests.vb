@@ -50,7 +50,7 @@ Public Class AppTests
 
     <Fact>
     Public Sub PickingAPictureShowsItAndResetsSaveAndTheMessage()
-        Dim state = Run("select GridView1 0", "click grayButton", "click saveButton", "select GridView1 1")
+        Dim state = Run("select GridView1 0", "click grayButton", "click saveButton", "select GridView1 -1", "click grayButton", "select GridView1 1")
         Assert.Equal("BitmapImage 6x2", state("Image1"))
         Assert.Equal("[コントラスト] on", state("contrastButton"))
         Assert.Equal("[保存] off", state("saveButton"))
@@ -59,7 +59,8 @@ Public Class AppTests
 
     <Fact>
     Public Sub SearchSelectsTheFirstNameWhoseFirstTenCharactersMatch()
-        Assert.Equal("2 items, selected 1", Run("type searchTextBox 2013020203", "click okButton")("GridView1"))
+        MakePicture(Path.Combine(ageRecords, "a.png"), 1)
+        Assert.Equal("3 items, selected 1", Run("type searchTextBox 2013020203", "click okButton")("GridView1"))
         Assert.Equal("empty", Run("type searchTextBox 2013020", "click okButton")("Image1"))
     End Sub
 

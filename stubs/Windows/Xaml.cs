@@ -69,7 +69,7 @@ namespace Windows.UI.Xaml
                     textBox.Text = words.ElementAtOrDefault(2) ?? "";
                     break;
                 case "select" when element is Selector selector && int.TryParse(words.ElementAtOrDefault(2), out var index)
-                        && index >= 0 && index < selector.Items.Count:
+                        && index >= -1 && index < selector.Items.Count:
                     selector.SelectedIndex = index;
                     break;
                 default:
