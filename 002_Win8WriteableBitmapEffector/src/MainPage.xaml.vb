@@ -71,7 +71,9 @@ Public NotInheritable Class MainPage
         Dim myFiles As IReadOnlyList(Of IStorageFile) = Await mySubFolder.GetFilesAsync
         For Each myFile As IStorageFile In myFiles
             Dim bi As New BitmapImage
-            bi.SetSource(Await myFile.OpenReadAsync)
+            Using myStream = Await myFile.OpenReadAsync
+                bi.SetSource(myStream)
+            End Using
             Me.myImageList.Add(bi)
             Me.fileNameList.Add(Path.GetFileName(myFile.Path))
 
@@ -89,8 +91,9 @@ Public NotInheritable Class MainPage
     ''' </summary>
     Private Async Function GetTestImageAsync() As Task(Of WriteableBitmap)
         Dim selFile As StorageFile = Await mySubFolder.GetFileAsync(fileNameList(Me.GridView1.SelectedIndex))
-        Dim selStream As IRandomAccessStreamWithContentType = Await selFile.OpenReadAsync
-        Return Await selStream.FromStreamAsync
+        Using selStream As IRandomAccessStreamWithContentType = Await selFile.OpenReadAsync
+            Return Await selStream.FromStreamAsync
+        End Using
     End Function
 
     Private Async Sub bakumatsuButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles bakumatsuButton.Click
@@ -174,7 +177,9 @@ Public NotInheritable Class MainPage
         Me.ListBox1.Items.Clear()
         For Each myFile As IStorageFile In myPictureFiles
             Dim bi As New BitmapImage
-            bi.SetSource(Await myFile.OpenReadAsync)
+            Using myStream = Await myFile.OpenReadAsync
+                bi.SetSource(myStream)
+            End Using
             Dim img As New Image
             img.Width = 320
             img.Height = 240

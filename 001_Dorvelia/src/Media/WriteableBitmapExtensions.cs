@@ -28,7 +28,7 @@ namespace Dorvelia.Media
             stream.Read(streamData, 0, streamData.Length);
 
             var buffer = streamData.AsBuffer();
-            var bufferStream = new InMemoryRandomAccessStream();
+            using var bufferStream = new InMemoryRandomAccessStream();
             await bufferStream.WriteAsync(buffer);
             
             // Rewind after writing, otherwise the decoder starts reading at the end of the data.

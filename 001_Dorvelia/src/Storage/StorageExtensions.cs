@@ -41,7 +41,7 @@ namespace Dorvelia.Storage
                 // Reading starts at the beginning, whatever position the caller left the stream
                 // at.
                 stream.Seek(0);
-                await stream.ReadAsync(iBuffer, (uint)stream.Size, Windows.Storage.Streams.InputStreamOptions.None);
+                iBuffer = await stream.ReadAsync(iBuffer, (uint)stream.Size, Windows.Storage.Streams.InputStreamOptions.None);
                 await fileStream.WriteAsync(iBuffer);
             }
 
