@@ -89,7 +89,7 @@ Public NotInheritable Class MainPage
     ''' Reloads the original file on every call, so effects never stack. Each button applies its
     ''' effect to the unedited picture, not to the previous result.
     ''' </summary>
-    Private Async Function GetTestImageAsync() As Task(Of WriteableBitmap)
+    Private Async Function GetSelectedImageAsync() As Task(Of WriteableBitmap)
         Dim selFile As StorageFile = Await mySubFolder.GetFileAsync(fileNameList(Me.GridView1.SelectedIndex))
         Using selStream As IRandomAccessStreamWithContentType = Await selFile.OpenReadAsync
             Return Await selStream.FromStreamAsync
@@ -97,63 +97,63 @@ Public NotInheritable Class MainPage
     End Function
 
     Private Async Sub bakumatsuButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles bakumatsuButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = Await myBitmap.EffectBakumatsuAsync
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub grayButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles grayButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectGrayscale
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub negativeButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles negativeButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectNegative
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub sepiaButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles sepiaButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectSepia
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub SaturationButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles SaturationButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectSaturation(1)
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub VignettingButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles VignettingButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = Await myBitmap.EffectVignettingAsync(1)
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub ToycameraButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles ToycameraButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = Await myBitmap.EffectToycameraAsync
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub PosterizeButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles PosterizeButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectPosterize(255)
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
     End Sub
 
     Private Async Sub contrastButton_Click(sender As Object, e As Windows.UI.Xaml.RoutedEventArgs) Handles contrastButton.Click
-        Dim myBitmap = Await GetTestImageAsync()
+        Dim myBitmap = Await GetSelectedImageAsync()
         Me.mySource = myBitmap.EffectContrast(1)
         Me.Image1.Source = Me.mySource
         Me.saveButton.IsEnabled = True
