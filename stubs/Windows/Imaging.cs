@@ -7,9 +7,9 @@ using Windows.Storage.Streams;
 
 namespace Windows.Graphics.Imaging
 {
-    public enum BitmapPixelFormat { Rgba8, Bgra8 }
+    public enum BitmapPixelFormat { Bgra8 }
 
-    public enum BitmapAlphaMode { Premultiplied, Straight, Ignore }
+    public enum BitmapAlphaMode { Premultiplied, Ignore }
 
     public enum ExifOrientationMode { RespectExifOrientation }
 
@@ -22,19 +22,14 @@ namespace Windows.Graphics.Imaging
         public byte[] DetachPixelData() => pixels;
     }
 
-    // Decodes in sRGB, leaving the stream open. EXIF orientation is not applied. A PNG's own format is RGBA, others' BGRA.
-    public sealed class BitmapDecoder(SKBitmap bitmap, BitmapPixelFormat pixelFormat)
+    // Decodes in sRGB, leaving the stream open. EXIF orientation is not applied.
+    public sealed class BitmapDecoder(SKBitmap bitmap)
     {
         public static Task<BitmapDecoder> CreateAsync(IRandomAccessStream stream)
         {
             using var codec = SKCodec.Create(new SKManagedStream(stream.AsStreamForRead(), false));
-            return Task.FromResult(new BitmapDecoder(SKBitmap.Decode(codec, codec.Info.WithColorSpace(SKColorSpace.CreateSrgb())),
-                codec.EncodedFormat == SKEncodedImageFormat.Png ? BitmapPixelFormat.Rgba8 : BitmapPixelFormat.Bgra8));
+            return Task.FromResult(new BitmapDecoder(SKBitmap.Decode(codec, codec.Info.WithColorSpace(SKColorSpace.CreateSrgb()))));
         }
-
-        public BitmapPixelFormat BitmapPixelFormat => pixelFormat;
-
-        public BitmapAlphaMode BitmapAlphaMode => BitmapAlphaMode.Straight;
 
         public uint OrientedPixelWidth => (uint)bitmap.Width;
 
@@ -43,7 +38,7 @@ namespace Windows.Graphics.Imaging
         public Task<PixelDataProvider> GetPixelDataAsync(BitmapPixelFormat pixelFormat, BitmapAlphaMode alphaMode, BitmapTransform transform,
             ExifOrientationMode exifOrientationMode, ColorManagementMode colorManagementMode)
         {
-            using var pixels = new SKBitmap(bitmap.Info.WithColorType(pixelFormat == BitmapPixelFormat.Bgra8 ? SKColorType.Bgra8888 : SKColorType.Rgba8888)
+            using var pixels = new SKBitmap(bitmap.Info.WithColorType(SKColorType.Bgra8888)
                 .WithAlphaType(alphaMode == BitmapAlphaMode.Premultiplied ? SKAlphaType.Premul : SKAlphaType.Unpremul));
             bitmap.PeekPixels().ReadPixels(pixels.PeekPixels());
             return Task.FromResult(new PixelDataProvider(pixels.Bytes));
